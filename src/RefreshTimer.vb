@@ -360,6 +360,44 @@ errHandler:
         YSUtil_MsgBox(msg & Err().Description, , My.Application.Info.AssemblyName & ".PrepareAndSend")
     End Function
 
+    ''' <summary>
+    ''' Sends the person running the campaign, the session's current user, one plain-text message
+    ''' through the Outbox saying that sending finished and when.
+    ''' </summary>
+    Private Sub SendFinishingEmail()
+        Const procName As String = "SendFinishingEmail"
+        Dim index As Integer
+        Dim myRDOMail As Object
+        Dim userAddress As String
+
+        On Error GoTo errHandler
+
+        index = 2
+        myRDOMail = m_state.myRDOOutboxFolder.Items.Add("IPM.Note")
+
+        index = 4
+        userAddress = m_state.myRDOSession.CurrentUser.Address
+        myRDOMail.Recipients.AddEx(userAddress, userAddress, "SMTP", Redemption.rdoMailRecipientType.olTo)
+
+        index = 6
+        myRDOMail.BodyFormat = 1
+        myRDOMail.Subject = m_friendlyName & " finished: " & m_state.campaignName
+        myRDOMail.Body = m_friendlyName & " finished sending the campaign " & m_state.campaignName & " at " & Now & "."
+
+        index = 8
+        myRDOMail.Send()
+        myRDOMail = Nothing
+
+        WriteToLog(procName, "Finishing email sent to " & userAddress)
+        WriteToReport("Finishing email sent to " & userAddress)
+
+        Exit Sub
+
+errHandler:
+        Const msg As String = "Error occurred at line "
+        YSUtil_MsgBox(msg & index & ".  Reason: " & Err().Description, , My.Application.Info.AssemblyName & ".SendFinishingEmail")
+    End Sub
+
     Private Sub DoSendReceive()
         Dim myMAPIUtils As Redemption.MAPIUtils
         myMAPIUtils = m_state.Utils
