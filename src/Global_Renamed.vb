@@ -566,7 +566,7 @@ ErrorHandler:
     ''' Records the message through CLog under "ErrorHandler" with the flag True. No message box is
     ''' shown here.
     ''' </summary>
-    Public Sub YSUtil_MsgBox(ByRef msg As String, ByRef btn As MsgBoxStyle, ByRef title As String)
+    Public Sub YSUtil_MsgBox(ByRef msg As String, Optional ByRef btn As MsgBoxStyle = MsgBoxStyle.OkOnly, Optional ByRef title As String = "")
 
         Dim yslog As New CLog
         yslog.SaveMessage("ErrorHandler", title, msg, True)

@@ -150,7 +150,7 @@ Module RefreshTimer
             SaveSetting(m_appTitle, "SendIndividually", "RecipientIndex", -1)
             SaveSetting(m_appTitle, "SendIndividually", "SendState", "Completed")
 
-            m_frmMain.UpdateState("", "Finished sending at " & Now, -1)
+            m_frmMain.UpdateState("", "Finished sending at " & Now, -1, False, False, False)
             ' Resetting here makes the send/receive count start again for the next campaign.
             m_performSendReceiveIndex = 0
 

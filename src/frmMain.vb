@@ -141,7 +141,7 @@ Friend Class frmMain
         Exit Sub
 
 ErrorHandler:
-        PriteTec_MsgBox("Error occurred at line " & showErrAt & ".  Reason: " & Err.Description, MsgBoxStyle.OkOnly, "SendIndividually.cmdOK")
+        YSUtil_MsgBox("Error occurred at line " & showErrAt & ".  Reason: " & Err.Description, MsgBoxStyle.OkOnly, "SendIndividually.cmdOK")
     End Sub
 
     ''' <summary>
@@ -246,7 +246,7 @@ ErrorHandler:
         Exit Sub
 
 ErrHandler:
-        PriteTec_MsgBox("Error occurred.  Reason: " & Err.Description, MsgBoxStyle.OkOnly, String.Concat(My.Application.Info.AssemblyName, ".Form_Load"))
+        YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, MsgBoxStyle.OkOnly, String.Concat(My.Application.Info.AssemblyName, ".Form_Load"))
     End Sub
 
     ''' <summary>
