@@ -266,7 +266,7 @@ ERROR_HANDLER:
         lineNumber = 14
 
         ' Store the reportname
-        m_reportName = MakeValidFileName(m_myOriginalRDOMail.Subject)
+        m_reportName = MakeValidFileName(CStr(m_myOriginalRDOMail.Subject))
 
         lineNumber = 16
 

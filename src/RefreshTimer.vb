@@ -15,9 +15,9 @@ Module RefreshTimer
         WriteToLog(procName, beginMsg)
 
         ' Each call creates a new timer; the Elapsed handler stops it straight away, so each timer
-        ' produces one tick.
+        ' produces one tick. A frequency of 0, no delay, ticks after 1 ms.
         m_timer = New System.Timers.Timer
-        m_timer.Interval = refreshFrequency
+        m_timer.Interval = Math.Max(1, refreshFrequency)
         m_timer.Start()
     End Function
 
