@@ -235,10 +235,11 @@ ErrorHandler:
         WriteToLog("SIExternal", "Setting Priority: " & priority)
 
         WriteToLog("SIExternal", "State: Sending")
-        ' m_frmMain is set and the timer started only when loading in the "Sending" state.
+        ' m_frmMain is set whatever the state, so a later resume sends through this window; the
+        ' timer is started only when loading in the "Sending" state.
+        m_frmMain = Me
         If sendState = "Sending" Then
             WriteToLog("SIExternal", "SetApplicationTimer being called")
-            m_frmMain = Me
             SetApplicationTimer(100)
             WriteToLog("SIExternal", "SetApplicationTimer called")
         End If
