@@ -19,6 +19,8 @@ Public MustInherit Class Harness
         m_frmMain = Nothing
         Dim profile = "T" & Guid.NewGuid().ToString("N")
         AppTitle = "ElnetoSoftware - " & profile
+        ' As CState.Initialize sets it once logged on, for the tests that start no window.
+        m_appTitle = AppTitle
         Folder = Path.Combine(Path.GetTempPath(), profile) & Path.DirectorySeparatorChar
         ProfileFolder = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData), "MAPI Profiles", profile)
         Directory.CreateDirectory(Folder)
