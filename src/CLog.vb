@@ -102,7 +102,32 @@ ERROR_HANDLER:
     End Sub
 
     '*************************************************
+    ''' <summary>
+    ''' Shortens the log file that SaveMessage writes to, keeping no more than its first
+    ''' toFileLength bytes; -1, the default, empties it. A missing log file needs no shortening.
+    ''' </summary>
     Public Function Truncate(Optional ByRef toFileLength As Integer = -1) As Boolean
+        On Error GoTo ERROR_HANDLER
+
+        Dim fh As FileStream
+        Dim datafolder As String
+        Dim logFilePathName As String
+
+        Truncate = False
+        datafolder = GetSetting(m_appTitle, "ElnetoSoftware", "AppDataFolder", "C:\")
+        logFilePathName = GetSetting(m_appTitle, "ElnetoSoftware", "LogFilePathName", datafolder & "ElnetoSoftwareLog.txt")
+        If My.Computer.FileSystem.FileExists(logFilePathName) Then
+            fh = New FileStream(logFilePathName, FileMode.Open, FileAccess.Write)
+            fh.SetLength(Math.Min(fh.Length, Math.Max(0, toFileLength)))
+            fh.Close()
+        End If
+        Truncate = True
+
+        Exit Function
+
+ERROR_HANDLER:
+        MsgBox("Error occurred during logging.  Reason: " & Err.Description, MsgBoxStyle.OkOnly, My.Application.Info.AssemblyName & ".Truncate")
+        Err.Clear()
     End Function
 
 End Class

@@ -1,5 +1,3 @@
-Imports System.Windows.Forms
-
 ''' <summary>
 ''' Each test gets a profile of its own, so its settings, Outbox and report folder are its own; the
 ''' modules' shared state is cleared first. Tests run one at a time.
