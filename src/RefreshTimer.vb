@@ -14,9 +14,10 @@ Module RefreshTimer
 
         WriteToLog(procName, beginMsg)
 
-        ' Each call creates a new timer; the Elapsed handler stops it straight away, so each timer
-        ' produces one tick. A frequency of 0, no delay, ticks after 1 ms.
+        ' Each call creates a new timer that ticks once. A frequency of 0, no delay, ticks after
+        ' 1 ms, which is too soon for the handler to stop a repeating timer before its next tick.
         m_timer = New System.Timers.Timer
+        m_timer.AutoReset = False
         m_timer.Interval = Math.Max(1, refreshFrequency)
         m_timer.Start()
     End Function
