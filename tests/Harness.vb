@@ -73,7 +73,10 @@ Public MustInherit Class Harness
     Protected Function Report(ByVal reportName As String) As String()
         Dim fileName = Folder & reportName & ".txt"
         If Not File.Exists(fileName) Then Return {}
-        Return File.ReadAllLines(fileName).Select(Function(line) line.Substring(line.IndexOf(vbTab) + 1)).ToArray()
+        ' Read as the program's writer allows, so that the window's next report line is not refused.
+        Using reader As New StreamReader(New FileStream(fileName, FileMode.Open, FileAccess.Read, FileShare.ReadWrite))
+            Return reader.ReadToEnd().Split({Environment.NewLine}, StringSplitOptions.RemoveEmptyEntries).Select(Function(line) line.Substring(line.IndexOf(vbTab) + 1)).ToArray()
+        End Using
     End Function
 
     Protected Function LogLines() As String()

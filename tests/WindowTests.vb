@@ -13,10 +13,11 @@ Public Class WindowTests
     End Sub
 
     ''' <summary>
-    ''' Waits until the recipient at index has been sent to and the next tick is due a second on.
+    ''' Waits until the recipient has been sent to and the next tick is due a second on. The report
+    ''' is watched, not the settings, which Mono's registry may not give two threads at once.
     ''' </summary>
-    Private Sub WaitUntilSentTo(ByVal index As Integer)
-        WaitFor(Function() Setting("RecipientIndex") = CStr(index + 1))
+    Private Sub WaitUntilSentTo(ByVal address As String)
+        WaitFor(Function() Report("Hi").Contains("Successfully sent to " & address))
         Pump(200)
     End Sub
 
@@ -43,7 +44,7 @@ Public Class WindowTests
         Click(Form.cmdResume)
         Assert.Equal({"Sending", "Sending"}, {Setting("SendState"), Form.lblProgressValue.Text})
         Assert.Equal({True, True, False}, Buttons())
-        WaitUntilSentTo(1)
+        WaitUntilSentTo("bob@x.org")
         Click(Form.cmdPause)
         Assert.Equal({"Paused", "2"}, {Setting("SendState"), Setting("RecipientIndex")})
         Assert.Equal({True, False, True}, Buttons())
@@ -58,7 +59,7 @@ Public Class WindowTests
     <Fact>
     Public Sub CancelStopsSendingReportsItAndClosesTheWindow()
         StartCampaign("Sending")
-        WaitUntilSentTo(0)
+        WaitUntilSentTo("ann@x.org")
 
         Click(Form.cmdCancel)
 
@@ -71,7 +72,7 @@ Public Class WindowTests
     <Fact>
     Public Sub OkHidesTheWindowWhileSendingAndClosesItOnceCompleted()
         StartCampaign("Sending")
-        WaitUntilSentTo(0)
+        WaitUntilSentTo("ann@x.org")
 
         Click(Form.cmdOk)
         Assert.False(Form.Visible)
@@ -85,7 +86,7 @@ Public Class WindowTests
     <Fact>
     Public Sub ClosingWhileSendingOnlyHidesTheWindow()
         StartCampaign("Sending")
-        WaitUntilSentTo(0)
+        WaitUntilSentTo("ann@x.org")
 
         Form.Close()
 
@@ -103,7 +104,7 @@ Public Class WindowTests
         Assert.True(Form.Visible)
         Command(3)
         Assert.Equal("Sending", Setting("SendState"))
-        WaitUntilSentTo(0)
+        WaitUntilSentTo("ann@x.org")
         Command(4)
 
         Assert.Equal({"Cancelled", "-1"}, {Setting("SendState"), Setting("RecipientIndex")})
