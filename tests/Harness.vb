@@ -36,8 +36,8 @@ Public MustInherit Class Harness
     End Property
 
     ''' <summary>
-    ''' Writes the campaign's data file, with a recipient element for each address given a Name and
-    ''' a City field ("Name|City"), and its template beside it; the settings point at it.
+    ''' Writes the campaign's data file, with a recipient element with a Name and a City field for
+    ''' each "address|Name|City" given, and its template beside it; the settings point at it.
     ''' </summary>
     Protected Sub WriteCampaign(ByVal template As String, ByVal ParamArray recipients() As String)
         Dim data = "<campaign MessageClass=""IPM.Note"">"
