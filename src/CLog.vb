@@ -56,7 +56,6 @@ ERROR_HANDLER:
     Public Sub SaveMessage(ByRef moduleName As String, ByRef title As String, ByRef message As String, Optional ByRef forceIt As Boolean = False)
         On Error GoTo ERROR_HANDLER
 
-        Dim logFileName As String
         Dim logFilePathName As String
 
         ' Make sure we have a valid m_appTitle
@@ -73,12 +72,7 @@ ERROR_HANDLER:
         ' another caller holds the lock. AndAlso means the lock is only tried when logging is
         ' wanted.
         If (logFileWanted <> 0 Or forceIt) AndAlso Monitor.TryEnter(Me, 100) Then
-            Dim datafolder As String
-            logFileName = "ElnetoSoftwareLog.txt"
-            datafolder = GetSetting(m_appTitle, "ElnetoSoftware", "AppDataFolder", "C:\")
-            ' A LogFilePathName setting overrides the default of data folder plus the fixed
-            ' file name.
-            logFilePathName = GetSetting(m_appTitle, "ElnetoSoftware", "LogFilePathName", datafolder & logFileName)
+            logFilePathName = LogFilePath()
             Dim fh As StreamWriter
             Dim s As String = Now & VB.vbTab & moduleName & VB.vbTab & title & VB.vbTab & message
             If My.Computer.FileSystem.FileExists(logFilePathName) Then
@@ -101,6 +95,19 @@ ERROR_HANDLER:
         Err.Clear()
     End Sub
 
+    ''' <summary>
+    ''' The log file that SaveMessage writes to and Truncate shortens.
+    ''' </summary>
+    Private Function LogFilePath() As String
+        Dim logFileName As String
+        Dim datafolder As String
+        logFileName = "ElnetoSoftwareLog.txt"
+        datafolder = GetSetting(m_appTitle, "ElnetoSoftware", "AppDataFolder", "C:\")
+        ' A LogFilePathName setting overrides the default of data folder plus the fixed
+        ' file name.
+        Return GetSetting(m_appTitle, "ElnetoSoftware", "LogFilePathName", datafolder & logFileName)
+    End Function
+
     '*************************************************
     ''' <summary>
     ''' Shortens the log file that SaveMessage writes to, keeping no more than its first
@@ -110,12 +117,10 @@ ERROR_HANDLER:
         On Error GoTo ERROR_HANDLER
 
         Dim fh As FileStream
-        Dim datafolder As String
         Dim logFilePathName As String
 
         Truncate = False
-        datafolder = GetSetting(m_appTitle, "ElnetoSoftware", "AppDataFolder", "C:\")
-        logFilePathName = GetSetting(m_appTitle, "ElnetoSoftware", "LogFilePathName", datafolder & "ElnetoSoftwareLog.txt")
+        logFilePathName = LogFilePath()
         If My.Computer.FileSystem.FileExists(logFilePathName) Then
             fh = New FileStream(logFilePathName, FileMode.Open, FileAccess.Write)
             fh.SetLength(Math.Min(fh.Length, Math.Max(0, toFileLength)))
