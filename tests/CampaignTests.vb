@@ -47,7 +47,7 @@ Public Class CampaignTests
         Assert.StartsWith("Finished at ", lines(7))
         Assert.Equal("Finishing email sent to " & User(), lines(8))
         Assert.Equal({"Completed", "-1"}, {Setting("SendState"), Setting("RecipientIndex")})
-        Assert.Equal("Finished sending", Form.lblProgressValue.Text.Substring(0, 16))
+        Assert.StartsWith("Finished sending", Form.lblProgressValue.Text)
         Assert.Empty(LogLines())
     End Sub
 

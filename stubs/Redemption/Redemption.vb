@@ -11,8 +11,6 @@ Namespace Redemption
 
     Public Enum rdoMailRecipientType
         olTo = 1
-        olCC = 2
-        olBCC = 3
     End Enum
 
     Public Enum rdoAccountCategory
