@@ -353,26 +353,29 @@ ErrorHandler:
 
     ''' <summary>
     ''' Finds "Substitute" (the pattern minus its first character) from startPos, then takes the
-    ''' nearest "[" at or before that match. This lets the "[" be separated from the word by other
-    ''' text, such as HTML tags. A "[" found before startPos gives 0. searchfor needs at least one
-    ''' character.
+    ''' nearest "[" at or before that match. This lets the "[" be separated from the word by HTML
+    ''' tags. A match whose "[" lies before startPos, or is separated from it by other text, is the
+    ''' plain word and is passed over; with no other match the result is 0. searchfor needs at
+    ''' least one character.
     ''' </summary>
     Private Function MyInStr(ByRef startPos As Integer, ByRef myText As String, ByRef searchfor As String, ByRef compareType As CompareMethod) As Integer
         Dim firstChar As String
         Dim remainingChars As String
         Dim firstPos As Integer
+        Dim bracketPos As Integer
 
         firstChar = Left(searchfor, 1)
         remainingChars = Right(searchfor, Len(searchfor) - 1)
 
         firstPos = InStr(startPos, myText, remainingChars, compareType)
 
-        If firstPos > 0 Then
-            firstPos = InStrRev(myText, firstChar, firstPos, compareType)
-            If firstPos < startPos Then
-                firstPos = 0
+        While firstPos > 0
+            bracketPos = InStrRev(myText, firstChar, firstPos, compareType)
+            If bracketPos >= startPos AndAlso StripHTML(Mid(myText, bracketPos + 1, firstPos - bracketPos - 1)) = "" Then
+                Return bracketPos
             End If
-        End If
+            firstPos = InStr(firstPos + 1, myText, remainingChars, compareType)
+        End While
         MyInStr = firstPos
     End Function
 

@@ -110,6 +110,8 @@ Public Class CampaignTests
     <InlineData("Hi [Substitute: Firm, Default: ""x""]", "Hi Dr & Co", False)>
     <InlineData("Hi [Substitute: Na*, Default: ""x""]", "Hi Ann", False)>
     <InlineData("Hi [<b>Substitute:</b> <i>Name</i>, Default: &quot;x&quot;]", "Hi Ann", False)>
+    <InlineData("Please substitute [Substitute: Name, Default: ""x""]", "Please substitute Ann", False)>
+    <InlineData("[Note] substitute [Substitute: Name, Default: ""x""]", "[Note] substitute Ann", False)>
     <InlineData("Hi [Substitute: Title, Default: &#8220;Sir&#8221;]", "Hi Sir", False)>
     <InlineData("Hi [Substitute: Title, Default: " & ChrW(8220) & "Sir" & ChrW(8221) & "]", "Hi Sir", False)>
     Public Sub MyReplaceFillsEachPlaceholderByItsRules(ByVal text As String, ByVal expected As String, ByVal doNotSend As Boolean)
