@@ -62,13 +62,14 @@ Module RefreshTimer
         If m_state Is Nothing Then
             m_state = New CState
             ' Load runs only when Initialize succeeds. A failed Initialize or Load closes the
-            ' form.
+            ' form and ends the tick.
             suppressList = m_state.Initialize
             If suppressList Then
                 suppressList = m_state.Load()
-                If suppressList = False Then
-                    m_frmMain.Close()
-                End If
+            End If
+            If suppressList = False Then
+                m_frmMain.Close()
+                Return
             End If
         Else
             index = 6
@@ -76,6 +77,7 @@ Module RefreshTimer
                 suppressList = m_state.Load()
                 If suppressList = False Then
                     m_frmMain.Close()
+                    Return
                 End If
             End If
         End If
@@ -84,6 +86,7 @@ Module RefreshTimer
         If m_state.SendState = "Cancelled" Then
             WriteToReport("Cancellation requested by user, exiting")
             m_frmMain.Close()
+            Return
         End If
 
         index = 10

@@ -70,6 +70,20 @@ Public Class WindowTests
     End Sub
 
     <Fact>
+    Public Sub ACancelledStateStopsTheNextTickAndClosesTheWindow()
+        StartCampaign("Sending")
+        WaitUntilSentTo("ann@x.org")
+
+        Setting("SendState") = "Cancelled"
+        WaitFor(Function() Form.IsDisposed)
+        Pump(1500)
+
+        Assert.Equal("Cancellation requested by user, exiting", Report("Hi").Last())
+        Assert.Single(Messages("Outbox"))
+        Assert.Empty(LogLines())
+    End Sub
+
+    <Fact>
     Public Sub OkHidesTheWindowWhileSendingAndClosesItOnceCompleted()
         StartCampaign("Sending")
         WaitUntilSentTo("ann@x.org")
