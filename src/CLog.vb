@@ -48,6 +48,11 @@ ERROR_HANDLER:
         ' pathName is still empty if the failure happens before it is built.
         MsgBox("Error occurred during reporting.  Reason: " & Err.Description & vbNewLine & "Trying to write to " & pathName, MsgBoxStyle.OkOnly, My.Application.Info.AssemblyName & ".SaveReportMessage")
         Err.Clear()
+        ' A file opened before the failure is closed; closing may fail the same way, so that error
+        ' is passed over.
+        On Error GoTo -1
+        On Error Resume Next
+        If fh IsNot Nothing Then fh.Close()
     End Sub
 
     ''' <summary>
@@ -57,6 +62,7 @@ ERROR_HANDLER:
         On Error GoTo ERROR_HANDLER
 
         Dim logFilePathName As String
+        Dim fh As StreamWriter
 
         ' Make sure we have a valid m_appTitle
         '
@@ -73,7 +79,6 @@ ERROR_HANDLER:
         ' wanted.
         If (logFileWanted <> 0 Or forceIt) AndAlso Monitor.TryEnter(Me, 100) Then
             logFilePathName = LogFilePath()
-            Dim fh As StreamWriter
             Dim s As String = Now & VB.vbTab & moduleName & VB.vbTab & title & VB.vbTab & message
             If My.Computer.FileSystem.FileExists(logFilePathName) Then
                 fh = New StreamWriter(logFilePathName, True)
@@ -84,15 +89,21 @@ ERROR_HANDLER:
             fh.Flush()
             fh.Close()
             ' Releases the lock taken by TryEnter. It is only reached inside the branch where
-            ' TryEnter succeeded.
+            ' TryEnter succeeded; the error handler releases it after a failure.
             Monitor.Exit(Me)
         End If
 
         Exit Sub
 
 ERROR_HANDLER:
+        If Monitor.IsEntered(Me) Then Monitor.Exit(Me)
         MsgBox("Error occurred during logging.  Reason: " & Err.Description, MsgBoxStyle.OkOnly, My.Application.Info.AssemblyName & ".SaveMessage")
         Err.Clear()
+        ' A file opened before the failure is closed; closing may fail the same way, so that error
+        ' is passed over.
+        On Error GoTo -1
+        On Error Resume Next
+        If fh IsNot Nothing Then fh.Close()
     End Sub
 
     ''' <summary>

@@ -25,6 +25,24 @@ Public Class LogTests
         Assert.EndsWith(vbTab & "elsewhere", File.ReadAllText(Folder & "other.log").TrimEnd())
     End Sub
 
+    <Fact>
+    Public Sub AFailedWriteOnAnotherThreadLeavesTheLogFreeForTheNext()
+        SaveSetting(AppTitle, "ElnetoSoftware", "LogFilePathName", Folder & "missing" & Path.DirectorySeparatorChar & "x.log")
+        Dim failing As New Threading.Thread(Sub() Save("lost", True))
+        failing.Start()
+        Dim box As Form = Nothing
+        WaitFor(Function()
+                    box = Application.OpenForms.OfType(Of Form)().FirstOrDefault(Function(f) f.Text = "SIExternal.SaveMessage")
+                    Return box IsNot Nothing
+                End Function)
+        box.Invoke(New MethodInvoker(AddressOf box.Close))
+        failing.Join()
+
+        DeleteSetting(AppTitle, "ElnetoSoftware", "LogFilePathName")
+        Save("kept", True)
+        Assert.Equal({"LogTests" & vbTab & "Title" & vbTab & "kept"}, Logged())
+    End Sub
+
     <Theory>
     <InlineData("1", 2)>
     <InlineData("0", 0)>
