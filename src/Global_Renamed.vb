@@ -342,12 +342,14 @@ ErrorHandler:
         MyReplace = newString
         Exit Function
 
-' On error the text is returned as substituted so far, and m_doNotSend keeps its current value.
+' On error the text is returned as substituted so far, and m_doNotSend is set so that it is not
+' sent.
 ErrorHandler:
         msg = "Error occurred at line " & CStr(lineNum) & ".  Reason: " & Err.Description
         msgBxStyle = MsgBoxStyle.OkCancel
         funcName = "SendIndividually.MyReplace"
         YSUtil_MsgBox(msg, msgBxStyle, funcName)
+        m_doNotSend = True
         MyReplace = newString
     End Function
 

@@ -271,7 +271,9 @@ errHandler:
             End If
 
             index = 44
-            If m_state.emailFormat = "HTML" Then
+            If m_doNotSend Then
+                ' The subject already asked not to send, so the body is left as it is.
+            ElseIf m_state.emailFormat = "HTML" Then
                 temp = MyReplace(myRDOMailCopy.HTMLBody, myNodeList, False)
                 If temp <> "" Then
                     myRDOMailCopy.HTMLBody = temp

@@ -51,6 +51,15 @@ Public Class CampaignTests
         Assert.Empty(LogLines())
     End Sub
 
+    <Fact>
+    Public Sub ADoNotSendInTheSubjectAloneSkipsTheRecipient()
+        WriteCampaign("<Subject>Hi [Substitute: City, Default: ""Do not send""]</Subject><Body>Dear [Substitute: Name, Default: ""Sir""]</Body>", "ann@x.org|Ann|")
+
+        SendCampaign("Hi [Substitute City, Default Do not send]")
+
+        Assert.Equal({User()}, Submitted(Messages("Outbox")).Select(AddressOf Recipient))
+    End Sub
+
     <Theory>
     <InlineData(2, "HTMLBody", "&lt;p&gt;Dear [Substitute: Name, Default: &amp;quot;Sir&amp;quot;]&lt;/p&gt;", "<p>Dear Ann</p>")>
     <InlineData(3, "RTFBody", "{\rtf1 Dear [Substitute: Name, Default: ""Sir""]}", "{\rtf1 Dear Ann}")>
