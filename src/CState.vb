@@ -219,9 +219,8 @@ ERROR_HANDLER:
         dataFilePathName = GetSetting(m_appTitle, "SendIndividually", "DataFilePath", "")
 
         ' The template sits beside the data file with the same name. "C:\Data\Spring.xml"
-        ' becomes "C:\Data\Spring.oft". The match ignores case, and every occurrence is
-        ' replaced.
-        convertedFilePathName = Replace(dataFilePathName, ".xml", ".oft", 1, -1, CompareMethod.Text)
+        ' becomes "C:\Data\Spring.oft"; only the file's extension changes.
+        convertedFilePathName = Path.ChangeExtension(dataFilePathName, ".oft")
 
         Dim messageListElement As XmlNode
         Dim recipientsElement As XmlNode

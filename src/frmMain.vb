@@ -56,7 +56,7 @@ Friend Class frmMain
     Private Delegate Sub UpdateCampaignNameDelegate(ByRef campaignName As String)
 
     Public Sub UpdateCampaignNameThreadSafe(ByRef campaignName As String)
-        lblCampaignValue.Text = m_state.campaignName
+        lblCampaignValue.Text = campaignName
     End Sub
 
     Public Sub UpdateEmailAddress(ByRef emailAddress As String)
