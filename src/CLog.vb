@@ -48,11 +48,7 @@ ERROR_HANDLER:
         ' pathName is still empty if the failure happens before it is built.
         MsgBox("Error occurred during reporting.  Reason: " & Err.Description & vbNewLine & "Trying to write to " & pathName, MsgBoxStyle.OkOnly, My.Application.Info.AssemblyName & ".SaveReportMessage")
         Err.Clear()
-        ' A file opened before the failure is closed; closing may fail the same way, so that error
-        ' is passed over.
-        On Error GoTo -1
-        On Error Resume Next
-        If fh IsNot Nothing Then fh.Close()
+        CloseAfterFailure(fh)
     End Sub
 
     ''' <summary>
@@ -99,11 +95,7 @@ ERROR_HANDLER:
         If Monitor.IsEntered(Me) Then Monitor.Exit(Me)
         MsgBox("Error occurred during logging.  Reason: " & Err.Description, MsgBoxStyle.OkOnly, My.Application.Info.AssemblyName & ".SaveMessage")
         Err.Clear()
-        ' A file opened before the failure is closed; closing may fail the same way, so that error
-        ' is passed over.
-        On Error GoTo -1
-        On Error Resume Next
-        If fh IsNot Nothing Then fh.Close()
+        CloseAfterFailure(fh)
     End Sub
 
     ''' <summary>
@@ -118,6 +110,15 @@ ERROR_HANDLER:
         ' file name.
         Return GetSetting(m_appTitle, "ElnetoSoftware", "LogFilePathName", datafolder & logFileName)
     End Function
+
+    ''' <summary>
+    ''' Closes a file that an error handler finds open, if any. Closing may fail the same way as the
+    ''' write did, so that error is passed over.
+    ''' </summary>
+    Friend Shared Sub CloseAfterFailure(ByVal fh As StreamWriter)
+        On Error Resume Next
+        If fh IsNot Nothing Then fh.Close()
+    End Sub
 
     '*************************************************
     ''' <summary>

@@ -523,11 +523,7 @@ errHandler:
         MsgBox("Error occurred during reporting.  Reason: " & Err().Description() & vbCrLf & "Trying to write to " & fullPath, , My.Application.Info.AssemblyName & ".SaveReportMessage")
         ' The error is cleared here, so a failed report write never stops the send.
         Err().Clear()
-        ' A file opened before the failure is closed; closing may fail the same way, so that error
-        ' is passed over.
-        On Error GoTo -1
-        On Error Resume Next
-        If myMsg IsNot Nothing Then myMsg.Close()
+        CLog.CloseAfterFailure(myMsg)
     End Sub
 
     ''' <summary>
