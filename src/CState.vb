@@ -19,7 +19,7 @@ Friend Class CState
     Private m_utils As MAPIUtils
 
     '*************************************************
-    Private Sub Class_Terminate_Renamed()
+    Private Sub Class_Terminate()
         m_recipientsList = Nothing
         m_myRDOOutboxFolder = Nothing
         m_myOriginalRDOMail = Nothing

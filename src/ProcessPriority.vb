@@ -83,7 +83,7 @@ Module ProcessPriority
 ' After the message box the function returns its default value: Nothing here, 0 or ppIdle in the
 ' others.
 ProcErr: 
-        Global_Renamed.YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, MsgBoxStyle.OkCancel, "SendIndividually.ProcessPriorityName")
+        Globals.YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, MsgBoxStyle.OkCancel, "SendIndividually.ProcessPriorityName")
     End Function
 
     Public Function ProcessPrioritiesFromName(ByRef exePriorityName As String) As ProcessPriorities
@@ -105,7 +105,7 @@ ProcErr:
 		
 		Exit Function
 ProcErr: 
-        Global_Renamed.YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, MsgBoxStyle.OkCancel, "SendIndividually.ProcessPrioritiesFromName")
+        Globals.YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, MsgBoxStyle.OkCancel, "SendIndividually.ProcessPrioritiesFromName")
     End Function
 	
 	'Gets the process priority and returns the priority value.
@@ -134,7 +134,7 @@ ProcErr:
 		
 		Exit Function
 ProcErr: 
-        Global_Renamed.YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, MsgBoxStyle.OkCancel, "SendIndividually.ProcessPriorityGet")
+        Globals.YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, MsgBoxStyle.OkCancel, "SendIndividually.ProcessPriorityGet")
 	End Function
 	
 	'Sets the process priority and returns the set value.
@@ -165,7 +165,7 @@ ProcErr:
 		
 		Exit Function
 ProcErr: 
-        Global_Renamed.YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, MsgBoxStyle.OkCancel, "SendIndividually.ProcessPrioritySet")
+        Globals.YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, MsgBoxStyle.OkCancel, "SendIndividually.ProcessPrioritySet")
 	End Function
 	
 	'Sets the current process thread priority and returns the set value.
@@ -187,6 +187,6 @@ ProcErr:
 		
 		Exit Function
 ProcErr: 
-        Global_Renamed.YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, MsgBoxStyle.OkCancel, "SendIndividually.ProcessThreadPrioritySet")
+        Globals.YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, MsgBoxStyle.OkCancel, "SendIndividually.ProcessThreadPrioritySet")
 	End Function
 End Module

@@ -4,7 +4,7 @@ Option Compare Text
 ''' Shared constants and helpers for sending one message per recipient: placeholder filling, opening
 ''' files and toggling the compose window's Send controls.
 ''' </summary>
-Module Global_Renamed
+Module Globals
 
     Public Const m_addInId As Integer = 38
     Public Const m_section As String = "SendIndividually"
