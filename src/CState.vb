@@ -42,7 +42,7 @@ Friend Class CState
         End Get
     End Property
 
-    ' myRDOItemMessageClass indicates type of MAPI item being displayed
+    ' itemMessageClass indicates type of MAPI item being displayed
     Public ReadOnly Property itemMessageClass() As String
         Get
             Return m_itemMessageClass

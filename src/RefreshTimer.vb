@@ -24,12 +24,12 @@ Module RefreshTimer
 
     Public Function KillApplicationTimer() As Boolean
         Const procName As String = "RefreshTimer.KillTimer"
-        Const beginMsg As String = "Timer stopped"
+        Const stopMsg As String = "Timer stopped"
 
         If m_timer IsNot Nothing Then
             m_timer.Stop()
 
-            WriteToLog(procName, beginMsg)
+            WriteToLog(procName, stopMsg)
         End If
 
         Return True
@@ -45,7 +45,7 @@ Module RefreshTimer
         Dim sendCompleted As Boolean
         Dim index As Integer
         Dim recipientNode As Xml.XmlNode
-        Dim suppressList As Boolean
+        Dim stateReady As Boolean
         On Error GoTo errHandler
 
         index = 2
@@ -63,19 +63,19 @@ Module RefreshTimer
             m_state = New CState
             ' Load runs only when Initialize succeeds. A failed Initialize or Load closes the
             ' form and ends the tick.
-            suppressList = m_state.Initialize
-            If suppressList Then
-                suppressList = m_state.Load()
+            stateReady = m_state.Initialize
+            If stateReady Then
+                stateReady = m_state.Load()
             End If
-            If suppressList = False Then
+            If stateReady = False Then
                 m_frmMain.Close()
                 Return
             End If
         Else
             index = 6
             If m_state.IsLoaded = False Then
-                suppressList = m_state.Load()
-                If suppressList = False Then
+                stateReady = m_state.Load()
+                If stateReady = False Then
                     m_frmMain.Close()
                     Return
                 End If
@@ -189,13 +189,13 @@ errHandler:
         Dim index As Integer
         Dim newEmailAddress As String
         Dim temp As String
-        Dim specialToken As String
+        Dim newSubject As String
         Dim myRDOMailCopy As Object
-        Dim myRDOMailCopyRDO As Redemption.RDOMail
+        Dim myOriginalRDOMail As Redemption.RDOMail
         Dim myRDORecipient As Redemption.RDORecipient
         Dim isOK As Boolean
         Dim myNodeList As Xml.XmlNodeList
-        Dim skipSent As Integer
+        Dim includeAllRecipients As Integer
 
         On Error GoTo errHandler
 
@@ -204,15 +204,15 @@ errHandler:
         myRDOMailCopy = m_state.myRDOOutboxFolder.Items.Add(m_state.itemMessageClass)
 
         index = 4
-        myRDOMailCopyRDO = TryCast(m_state.myOriginalRDOMail, Redemption.RDOMail)
-        If myRDOMailCopyRDO Is Nothing Then
+        myOriginalRDOMail = TryCast(m_state.myOriginalRDOMail, Redemption.RDOMail)
+        If myOriginalRDOMail Is Nothing Then
             WriteToLog(procName, "Warning: Failed to cast RDOMail item")
         End If
 
         ' CopyTo gives the new Outbox item the original's properties; the recipient and text
         ' changes below are made on this copy only.
-        myRDOMailCopyRDO.CopyTo(myRDOMailCopy)
-        myRDOMailCopyRDO = Nothing
+        myOriginalRDOMail.CopyTo(myRDOMailCopy)
+        myOriginalRDOMail = Nothing
 
         WriteToLog(procName, "Successfully cast RDOMail item")
 
@@ -265,9 +265,9 @@ errHandler:
             index = 40
             ' An empty result leaves the subject unchanged, so a replacement that yields nothing
             ' never blanks the field. The same applies to each body format below.
-            specialToken = MyReplace(myRDOMailCopy.Subject, myNodeList, True)
-            If specialToken <> "" Then
-                myRDOMailCopy.Subject = specialToken
+            newSubject = MyReplace(myRDOMailCopy.Subject, myNodeList, True)
+            If newSubject <> "" Then
+                myRDOMailCopy.Subject = newSubject
             End If
 
             index = 44
@@ -310,8 +310,8 @@ errHandler:
                 WriteToReport("Successfully sent to " & newEmailAddress)
             Else
                 ' Failures are reported unless this setting is 0; the default is 1.
-                skipSent = GetSetting(m_appTitle, "SendIndividually", "IncludeAllRecipientsInReport", 1)
-                If skipSent Then
+                includeAllRecipients = GetSetting(m_appTitle, "SendIndividually", "IncludeAllRecipientsInReport", 1)
+                If includeAllRecipients Then
                     WriteToReport("Failed to send to " & newEmailAddress)
                 End If
             End If
@@ -483,7 +483,7 @@ errHandler:
     Private Sub SaveReportMessage(ByRef reportName As String, ByRef message As String)
         Dim fullPath As String
         Dim myStamp As String
-        Dim myMsg As StreamWriter
+        Dim reportWriter As StreamWriter
         Dim reportPath As String
         Dim reportWanted As Integer
 
@@ -501,17 +501,17 @@ errHandler:
             If My.Computer.FileSystem.FileExists(fullPath) Then
                 ' Appending keeps earlier entries, so resumed or repeated campaigns with the same
                 ' report name share one file.
-                myMsg = New StreamWriter(fullPath, True)
+                reportWriter = New StreamWriter(fullPath, True)
             Else
                 'The second parameter overwrites the file
-                myMsg = New StreamWriter(fullPath, False)
+                reportWriter = New StreamWriter(fullPath, False)
             End If
 
-            myMsg.WriteLine(myStamp)
+            reportWriter.WriteLine(myStamp)
 
-            myMsg.Flush()
+            reportWriter.Flush()
 
-            myMsg.Close()
+            reportWriter.Close()
         End If
 
         ' The message goes to the log even when the report is turned off.
@@ -523,7 +523,7 @@ errHandler:
         MsgBox("Error occurred during reporting.  Reason: " & Err().Description() & vbCrLf & "Trying to write to " & fullPath, , My.Application.Info.AssemblyName & ".SaveReportMessage")
         ' The error is cleared here, so a failed report write never stops the send.
         Err().Clear()
-        CLog.CloseAfterFailure(myMsg)
+        CLog.CloseAfterFailure(reportWriter)
     End Sub
 
     ''' <summary>

@@ -60,9 +60,9 @@ Friend Class frmMain
     End Sub
 
     Public Sub UpdateEmailAddress(ByRef emailAddress As String)
-        Dim updatePM As New UpdateEmailAddressDelegate(AddressOf UpdateEmailAddressThreadSafe)
+        Dim updateEA As New UpdateEmailAddressDelegate(AddressOf UpdateEmailAddressThreadSafe)
         If Me.InvokeRequired = True Then
-            Me.Invoke(updatePM, New Object() {emailAddress})
+            Me.Invoke(updateEA, New Object() {emailAddress})
         Else
             Call UpdateEmailAddressThreadSafe(emailAddress)
         End If
