@@ -223,7 +223,6 @@ ERROR_HANDLER:
         convertedFilePathName = Path.ChangeExtension(dataFilePathName, ".oft")
 
         Dim messageListElement As XmlNode
-        Dim recipientsElement As XmlNode
         Dim attrNode As XmlNode
         Dim nodeList As XmlNodeList
         Dim success As Boolean

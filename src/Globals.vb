@@ -63,9 +63,6 @@ Module Globals
 
         Dim Ret As Integer
         Dim ExeFileErrMsg As String
-        Dim oper As String
-        Dim para As String
-        Dim dir As String
 
         Dim msg As String
         Dim funcName As String
@@ -146,11 +143,6 @@ ErrorHandler:
         On Error GoTo ErrorHandler
 
         Dim lineNum As Integer
-
-        Dim pos1 As Integer
-        Dim pos2 As Integer
-        Dim text1 As String
-        Dim text2 As String
 
         Dim defaultStartPos As Integer
         Dim defaultEndPos As Integer

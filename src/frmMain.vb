@@ -255,15 +255,10 @@ ErrHandler:
     ''' background.
     ''' </summary>
     Private Sub frmMain_FormClosing(ByVal eventSender As System.Object, ByVal eventArgs As System.Windows.Forms.FormClosingEventArgs) Handles Me.FormClosing
-        Dim Cancel As Boolean = eventArgs.Cancel
-        Dim UnloadMode As System.Windows.Forms.CloseReason = eventArgs.CloseReason
-
         If m_state.SendState = "Sending" Then
             Me.Hide()
-            Cancel = True
+            eventArgs.Cancel = True
         End If
-
-        eventArgs.Cancel = Cancel
     End Sub
 
     Private Sub frmMain_FormClosed(ByVal eventSender As Object, ByVal eventArgs As System.Windows.Forms.FormClosedEventArgs) Handles Me.FormClosed
