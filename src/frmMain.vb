@@ -276,18 +276,18 @@ ErrHandler:
     ''' settings and set the same button states as a click.
     ''' </summary>
     Private Sub OutlookMessage(ByRef cmdId As Integer)
-        If cmdId = 1 Then
+        If cmdId = m_cmdInternalShow Then
             WriteToLog("OutlookMessage", "Show cmd from Outlook")
             Me.Show()
-        ElseIf cmdId = 2 Then
+        ElseIf cmdId = m_cmdInternalPause Then
             WriteToLog("OutlookMessage", "Suspend cmd from Outlook")
             KillApplicationTimer()
             VB.SaveSetting(m_appTitle, "SendIndividually", "SendState", "Suspended")
             m_frmMain.Close()
-        ElseIf cmdId = 3 Then
+        ElseIf cmdId = m_cmdInternalResume Then
             WriteToLog("OutlookMessage", "Resuming cmd from Outlook")
             cmdResume_Click(cmdResume, New System.EventArgs())
-        ElseIf cmdId = 4 Then
+        ElseIf cmdId = m_cmdInternalHalt Then
             WriteToLog("OutlookMessage", "Halt cmd from Outlook")
             cmdCancel_Click(cmdCancel, New System.EventArgs())
         End If
